@@ -68,7 +68,6 @@ Public Module Game
     Public pPoint As Point
     Public messg As String
 
-    Private Declare Function mciSendString Lib "Winmm.dll" Alias "mciSendStringA" (ByVal lpszCommand As String, ByVal lpszReturnString As String, ByVal cchReturn As Integer, ByVal hwndCallback As IntPtr) As Integer
 
     Public dinput As Object = New SlimDX.DirectInput.DirectInput()
     Public cooperativeLevel As Object = CType(Nothing, CooperativeLevel)
