@@ -3174,6 +3174,7 @@ CLN:
     Private Sub StopSounds()
 
         For I1 As Integer = 0 To 5
+            mciSendString("stop PL" & I1, "", 0, 0)
         Next
 
     End Sub

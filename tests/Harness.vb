@@ -64,7 +64,7 @@ Public Module Harness
                  End Function)
     End Sub
 
-    Private Function Run(ByVal condition As Func(Of Boolean), ByVal action As Action, ByVal seconds As Double) As Boolean
+    Public Function Run(ByVal condition As Func(Of Boolean), ByVal action As Action, ByVal seconds As Double) As Boolean
         Dim met As Boolean = False
         Dim limit As Date = Now.AddSeconds(seconds)
         Using clock As New Timer With {.Interval = 1}
@@ -106,11 +106,11 @@ Public Module Harness
     End Sub
 
     ''' <summary>Clicks the left button on a point of the window and waits for the condition.</summary>
-    Public Function Click(ByVal x As Integer, ByVal y As Integer, ByVal condition As Func(Of Boolean)) As Boolean
+    Public Function Click(ByVal x As Integer, ByVal y As Integer, ByVal condition As Func(Of Boolean), Optional ByVal seconds As Double = 5) As Boolean
         MoveMouse(x, y)
         XTestFakeButtonEvent(display, 1, True, IntPtr.Zero)
         XFlush(display)
-        Dim met As Boolean = RunUntil(condition)
+        Dim met As Boolean = RunUntil(condition, seconds)
         XTestFakeButtonEvent(display, 1, False, IntPtr.Zero)
         XFlush(display)
         RunFrames(2)
@@ -158,6 +158,7 @@ Public Module Harness
         SetField("SelLines", If(typeGame = 2, 0, -1))
         For p As Integer = 0 To 3
             SetItem("TypeControl", p, control)
+            SetItem("LnCnsPlayer", p, 0)
         Next
         Game.StartNewPart()
         SetField("TypeScreen", 3)

@@ -6,9 +6,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub TitleOpensTheMenuOnSpaceWithTheOptionsRead()
-        SetField("Counter2", 768)
-        SetField("TypeScreen", 0)
-        Assert.True(RunUntil(Function() CShort(Field("Counter2")) < -2000))
+        Assert.True(Run(Function() CShort(Field("Counter2")) < -2000, AddressOf Game.StartTetrix4, 10))
         Assert.True(PressKey("space", Function() CShort(Field("TypeScreen")) = 1))
         Assert.True(Game.IsCursorVisible)
         Assert.Equal(New Short() {0, 2, 2, 2}, Field("TypeControl"))
