@@ -309,13 +309,9 @@ Namespace Direct3D9
         End Sub
     End Class
 
+    ''' <summary>Made by creaFont; nothing draws with it.</summary>
     Public Class Font
-        Private ReadOnly device As Device
-        Private ReadOnly font As System.Drawing.Font
-
         Public Sub New(ByVal device As Device, ByVal font As System.Drawing.Font)
-            Me.device = device
-            Me.font = font
         End Sub
     End Class
 

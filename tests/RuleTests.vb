@@ -1,0 +1,49 @@
+Public Class RuleTests
+
+    Public Sub New()
+        Harness.Start()
+    End Sub
+
+    <Fact>
+    Public Sub AJoystickPlayerWithNoJoystickPlaysByKeyboardAfterLoading()
+        Dim file As String = Perc2 & "opzioni.dat"
+        Dim saved() As Byte = IO.File.ReadAllBytes(file)
+        Try
+            SetItem("TypeControl", 2, 1)
+            Game.SaveOptions()
+            Game.LoadOptions()
+            Assert.Equal(0S, Item("TypeControl", 2))
+        Finally
+            IO.File.WriteAllBytes(file, saved)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub NamesTakeShiftedLettersAndDigitsAndBackspaceStopsAtEmpty()
+        Dim name As String = ""
+        Init.KeyboardStateNow(42) = True
+        Game.KeyToString(name)
+        Init.KeyboardStateNow(42) = False
+        Assert.Equal("", name)
+        Init.KeyboardStateOld(120) = True
+        Init.KeyboardStateNow(16) = True
+        Init.KeyboardStateNow(5) = True
+        Game.KeyToString(name)
+        Init.KeyboardStateOld(120) = False
+        Init.KeyboardStateNow(16) = False
+        Init.KeyboardStateNow(5) = False
+        Assert.Equal("5G", name)
+    End Sub
+
+    <Fact>
+    Public Sub TheCountdownStopsAtZero()
+        NewGame(1)
+        SetField("MinGame", 0)
+        SetField("SecGame", 0)
+        For i As Integer = 1 To 61
+            Game.SetTimeGame()
+        Next
+        Assert.Equal({0S, 0S}, {CShort(Field("MinGame")), CShort(Field("SecGame"))})
+    End Sub
+
+End Class
