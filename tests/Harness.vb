@@ -130,6 +130,17 @@ Public Module Harness
         f.SetValue(Nothing, Convert.ChangeType(value, f.FieldType))
     End Sub
 
+    ''' <summary>Runs a test that writes opzioni.dat, and puts the file back afterwards.</summary>
+    Public Sub KeepingTheOptionsFile(ByVal test As Action)
+        Dim file As String = Perc2 & "opzioni.dat"
+        Dim saved() As Byte = IO.File.ReadAllBytes(file)
+        Try
+            test()
+        Finally
+            IO.File.WriteAllBytes(file, saved)
+        End Try
+    End Sub
+
     ''' <summary>Cells of a player's board, indexed (column, row, player).</summary>
     Public ReadOnly Property Board As Integer(,,)
         Get
@@ -148,8 +159,8 @@ Public Module Harness
     End Sub
 
     ''' <summary>
-    ''' A new level game with every player at the keyboard and the start overlay passed. One piece
-    ''' set as the options give it.
+    ''' A new game of the given type, every player on the given control, the first piece set and
+    ''' the start overlay passed.
     ''' </summary>
     Public Sub NewGame(Optional ByVal typeGame As Integer = 0, Optional ByVal control As Integer = 0)
         SetField("TypeGame", typeGame)
@@ -160,6 +171,7 @@ Public Module Harness
             SetItem("TypeControl", p, control)
             SetItem("LnCnsPlayer", p, 0)
         Next
+        SetField("SelSet", New Boolean() {True, False})
         Game.StartNewPart()
         SetField("TypeScreen", 3)
         SetField("IsStart", False)

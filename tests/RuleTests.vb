@@ -6,16 +6,12 @@ Public Class RuleTests
 
     <Fact>
     Public Sub AJoystickPlayerWithNoJoystickPlaysByKeyboardAfterLoading()
-        Dim file As String = Perc2 & "opzioni.dat"
-        Dim saved() As Byte = IO.File.ReadAllBytes(file)
-        Try
-            SetItem("TypeControl", 2, 1)
-            Game.SaveOptions()
-            Game.LoadOptions()
-            Assert.Equal(0S, Item("TypeControl", 2))
-        Finally
-            IO.File.WriteAllBytes(file, saved)
-        End Try
+        KeepingTheOptionsFile(Sub()
+                                  SetItem("TypeControl", 2, 1)
+                                  Game.SaveOptions()
+                                  Game.LoadOptions()
+                                  Assert.Equal(0S, Item("TypeControl", 2))
+                              End Sub)
     End Sub
 
     <Fact>

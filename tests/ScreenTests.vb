@@ -12,43 +12,41 @@ Public Class ScreenTests
 
     <Fact>
     Public Sub OptionsEditNamesControlsGameAndSetsAndOkKeepsThem()
-        Dim file As String = Perc2 & "opzioni.dat"
-        Dim saved() As Byte = IO.File.ReadAllBytes(file)
-        Try
-            SetField("TypeScreen", 2)
-            SetItem("NamesPlayer", 0, "")
-            Assert.True(Click(100, 70, Function() CShort(Field("NGModify")) = 0))
-            Assert.True(PressKey("b", Function() Name0() = "b"))
-            Assert.True(PressKey("KP_7", Function() Name0() = "b7"))
-            Assert.True(PressKey("apostrophe", Function() Name0() = "b7à"))
-            Assert.True(PressKey("space", Function() Name0() = "b7à "))
-            Assert.True(PressKey("BackSpace", Function() Name0() = "b7à"))
-            Assert.True(PressKey("Return", Function() CShort(Field("NGModify")) = -1))
+        KeepingTheOptionsFile(AddressOf EditAndKeepOptions)
+    End Sub
 
-            Assert.True(Click(950, 154, Function() CShort(Item("CPULevel", 1)) = 2 And CShort(Item("TypeControl", 1)) = 2))
-            Assert.True(Click(460, 154, Function() CShort(Item("TypeControl", 1)) = 0))
-            Assert.False(Click(580, 154, Function() CShort(Item("TypeControl", 1)) = 1, 0.3), "no joystick is attached")
-            Assert.True(Click(780, 566, Function() CShort(Field("TypeGame")) = 2 And CShort(Field("SelLines")) = 2))
-            Assert.Equal({-1S, -1S}, {CShort(Field("SelRounds")), CShort(Field("SelTime"))})
+    Private Shared Sub EditAndKeepOptions()
+        SetField("TypeScreen", 2)
+        SetItem("NamesPlayer", 0, "")
+        Assert.True(Click(100, 70, Function() CShort(Field("NGModify")) = 0))
+        Assert.True(PressKey("b", Function() Name0() = "b"))
+        Assert.True(PressKey("KP_7", Function() Name0() = "b7"))
+        Assert.True(PressKey("apostrophe", Function() Name0() = "b7à"))
+        Assert.True(PressKey("space", Function() Name0() = "b7à "))
+        Assert.True(PressKey("BackSpace", Function() Name0() = "b7à"))
+        Assert.True(PressKey("Return", Function() CShort(Field("NGModify")) = -1))
 
-            SetField("SelSet", New Boolean() {True, False})
-            Assert.True(Click(600, 680, Function() CType(Field("SelSet"), Boolean())(1)))
-            Assert.True(Click(100, 680, Function() Not CType(Field("SelSet"), Boolean())(0)))
-            Click(600, 680, Function() False, 0.3)
-            Assert.Equal({False, True}, Field("SelSet"))
+        Assert.True(Click(950, 154, Function() CShort(Item("CPULevel", 1)) = 2 And CShort(Item("TypeControl", 1)) = 2))
+        Assert.True(Click(460, 154, Function() CShort(Item("TypeControl", 1)) = 0))
+        Assert.False(Click(580, 154, Function() CShort(Item("TypeControl", 1)) = 1, 0.3), "no joystick is attached")
+        Assert.True(Click(780, 566, Function() CShort(Field("TypeGame")) = 2 And CShort(Field("SelLines")) = 2))
+        Assert.Equal({-1S, -1S}, {CShort(Field("SelRounds")), CShort(Field("SelTime"))})
 
-            Assert.True(Click(512, 740, Function() CShort(Field("TypeScreen")) = 1))
-            SetItem("NamesPlayer", 0, "")
-            SetField("TypeGame", 0)
-            SetField("SelSet", New Boolean() {True, False})
-            Game.LoadOptions()
-            Assert.Equal("b7à", Name0())
-            Assert.Equal(2S, Field("TypeGame"))
-            Assert.Equal(2S, Field("SelLines"))
-            Assert.Equal({False, True}, Field("SelSet"))
-        Finally
-            IO.File.WriteAllBytes(file, saved)
-        End Try
+        SetField("SelSet", New Boolean() {True, False})
+        Assert.True(Click(600, 680, Function() CType(Field("SelSet"), Boolean())(1)))
+        Assert.True(Click(100, 680, Function() Not CType(Field("SelSet"), Boolean())(0)))
+        Click(600, 680, Function() False, 0.3)
+        Assert.Equal({False, True}, Field("SelSet"))
+
+        Assert.True(Click(512, 740, Function() CShort(Field("TypeScreen")) = 1))
+        SetItem("NamesPlayer", 0, "")
+        SetField("TypeGame", 0)
+        SetField("SelSet", New Boolean() {True, False})
+        Game.LoadOptions()
+        Assert.Equal("b7à", Name0())
+        Assert.Equal(2S, Field("TypeGame"))
+        Assert.Equal(2S, Field("SelLines"))
+        Assert.Equal({False, True}, Field("SelSet"))
     End Sub
 
     <Fact>
