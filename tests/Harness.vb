@@ -57,10 +57,15 @@ Public Module Harness
         Return Run(condition, Sub() Invoke("LoopGame"), seconds)
     End Function
 
+    ''' <summary>Runs the loop for a number of whole frames, counted by the game's frame counter.</summary>
     Public Sub RunFrames(ByVal count As Integer)
+        Dim last As Object = Field("Counter1")
         RunUntil(Function()
-                     count -= 1
-                     Return count < 0
+                     If Not Field("Counter1").Equals(last) Then
+                         last = Field("Counter1")
+                         count -= 1
+                     End If
+                     Return count <= 0
                  End Function)
     End Sub
 
