@@ -112,6 +112,17 @@ Namespace DirectInput
         End Function
     End Class
 
+    ''' <summary>What the keyboard, the mouse and a joystick share: neither call needs any work here.</summary>
+    Public Class InputDevice
+        Public Function SetCooperativeLevel(ByVal handle As IntPtr, ByVal level As CooperativeLevel) As Result
+            Return New Result()
+        End Function
+
+        Public Function Acquire() As Result
+            Return New Result()
+        End Function
+    End Class
+
     Public Class KeyboardState
         Private ReadOnly held(255) As Boolean
 
@@ -126,6 +137,7 @@ Namespace DirectInput
 
     ''' <summary>Reads which keys are held from the X server, telling left and right Ctrl and Shift apart.</summary>
     Public Class Keyboard
+        Inherits InputDevice
         Implements IDisposable
 
         <DllImport("libX11.so.6")>
@@ -164,14 +176,6 @@ Namespace DirectInput
             display = XOpenDisplay(IntPtr.Zero)
         End Sub
 
-        Public Function SetCooperativeLevel(ByVal handle As IntPtr, ByVal level As CooperativeLevel) As Result
-            Return New Result()
-        End Function
-
-        Public Function Acquire() As Result
-            Return New Result()
-        End Function
-
         ''' <summary>With no X display every key reads as released.</summary>
         Public Function GetCurrentState() As KeyboardState
             Dim keys(31) As Byte
@@ -204,16 +208,9 @@ Namespace DirectInput
     End Class
 
     Public Class Mouse
+        Inherits InputDevice
         Public Sub New(ByVal directInput As DirectInput)
         End Sub
-
-        Public Function SetCooperativeLevel(ByVal handle As IntPtr, ByVal level As CooperativeLevel) As Result
-            Return New Result()
-        End Function
-
-        Public Function Acquire() As Result
-            Return New Result()
-        End Function
 
         Public Function GetCurrentState() As MouseState
             Return New MouseState(Control.MouseButtons)
@@ -255,6 +252,7 @@ Namespace DirectInput
     End Class
 
     Public Class Joystick
+        Inherits InputDevice
         Private ReadOnly device As DeviceInstance
         ''' <summary>Lower and upper bound of the X (0) and Y (1) axes.</summary>
         Private ReadOnly ranges(,) As Integer = {{0, 65535}, {0, 65535}}
@@ -263,20 +261,12 @@ Namespace DirectInput
             device = DirectInput.AttachedJoysticks.Find(Function(d) d.InstanceGuid = instanceGuid)
         End Sub
 
-        Public Function SetCooperativeLevel(ByVal handle As IntPtr, ByVal level As CooperativeLevel) As Result
-            Return New Result()
-        End Function
-
         Public Function GetObjects() As IList(Of DeviceObjectInstance)
             Return New DeviceObjectInstance() {New DeviceObjectInstance(2), New DeviceObjectInstance(2 Or 256)}
         End Function
 
         Public Function GetObjectPropertiesById(ByVal objectId As Integer) As ObjectProperties
             Return New ObjectProperties(ranges, objectId >> 8)
-        End Function
-
-        Public Function Acquire() As Result
-            Return New Result()
         End Function
 
         Public Function Poll() As Result
