@@ -486,6 +486,8 @@ Public Module Game
                 Loop While coopResult = SlimDX.Direct3D9.ResultCode.DeviceLost
 
                 If coopResult = SlimDX.Direct3D9.ResultCode.DeviceNotReset Then
+                    sprite.Dispose()
+                    device.Dispose()
 
                     Do
                         Try
@@ -523,7 +525,7 @@ Public Module Game
                     VisualizzaCursore()
                 End If
             End If
-            If KeyboardStateOld(65) Then
+            If KeyboardStateNow(65) Then
                 SaveScreenShot()
             End If
 
@@ -665,29 +667,32 @@ Public Module Game
 
     End Sub
     Public Sub LoadOptions()
-        Using fstream As New FileStream((Perc2 & "opzioni.dat"), FileMode.Open)
-            Dim Formatter As New BinaryFormatter()
+        ' On a first run there is no options file yet, and the defaults stay.
+        If File.Exists(Perc2 & "opzioni.dat") Then
+            Using fstream As New FileStream((Perc2 & "opzioni.dat"), FileMode.Open)
+                Dim Formatter As New BinaryFormatter()
 
-            Try
+                Try
 
-                fstream.Seek(0, SeekOrigin.Begin)
-                ' A read error leaves this field and all later ones at the defaults set in
-                ' StartTetrix4.
-                NamesPlayer = DirectCast(Formatter.Deserialize(fstream), String())
+                    fstream.Seek(0, SeekOrigin.Begin)
+                    ' A read error leaves this field and all later ones at the defaults set in
+                    ' StartTetrix4.
+                    NamesPlayer = DirectCast(Formatter.Deserialize(fstream), String())
 
-                TypeControl = DirectCast(Formatter.Deserialize(fstream), Short())
-                CPULevel = DirectCast(Formatter.Deserialize(fstream), Short())
-                TypeGame = CShort(Formatter.Deserialize(fstream))
-                SelRounds = CShort(Formatter.Deserialize(fstream))
-                SelLines = CShort(Formatter.Deserialize(fstream))
-                SelTime = CShort(Formatter.Deserialize(fstream))
-                SelSet = DirectCast(Formatter.Deserialize(fstream), Boolean())
+                    TypeControl = DirectCast(Formatter.Deserialize(fstream), Short())
+                    CPULevel = DirectCast(Formatter.Deserialize(fstream), Short())
+                    TypeGame = CShort(Formatter.Deserialize(fstream))
+                    SelRounds = CShort(Formatter.Deserialize(fstream))
+                    SelLines = CShort(Formatter.Deserialize(fstream))
+                    SelTime = CShort(Formatter.Deserialize(fstream))
+                    SelSet = DirectCast(Formatter.Deserialize(fstream), Boolean())
 
-            Catch
-            Finally
-                fstream.Close()
-            End Try
-        End Using
+                Catch
+                Finally
+                    fstream.Close()
+                End Try
+            End Using
+        End If
         ' A player set to joystick without a live joystick falls back to keyboard.
         For N2 As Integer = 0 To 3
             If Not JoyAttivo(N2) Then
@@ -1291,6 +1296,7 @@ Public Module Game
             CLineComplete(N1) = 0
             PuntiPlayer(N1) = 0
             LinesPlayer(N1) = 0
+            LnCnsPlayer(N1) = 0
             IsGameOver(N1) = False
         Next
         MinGame = 0

@@ -176,6 +176,7 @@ Public Module Init
             Try
                 System.IO.File.Delete(cls)
             Catch
+                bs.Dispose()
                 Exit Sub
             End Try
         End If
@@ -185,6 +186,7 @@ Public Module Init
             sd = SlimDX.Direct3D9.Surface.ToFile(bs, cls, SlimDX.Direct3D9.ImageFileFormat.Png)
         Catch
         End Try
+        bs.Dispose()
         lastFrameUpdate = Environment.TickCount
     End Sub
 

@@ -174,7 +174,6 @@ Public Module Harness
         SetField("SelLines", If(typeGame = 2, 0, -1))
         For p As Integer = 0 To 3
             SetItem("TypeControl", p, control)
-            SetItem("LnCnsPlayer", p, 0)
         Next
         SetField("SelSet", New Boolean() {True, False})
         Game.StartNewPart()

@@ -5,12 +5,16 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub AJoystickPlayerWithNoJoystickPlaysByKeyboardAfterLoading()
+    Public Sub AJoystickPlayerWithNoJoystickPlaysByKeyboardAfterLoadingAndNoFileKeepsTheOptions()
         KeepingTheOptionsFile(Sub()
                                   SetItem("TypeControl", 2, 1)
                                   Game.SaveOptions()
                                   Game.LoadOptions()
                                   Assert.Equal(0S, Item("TypeControl", 2))
+                                  IO.File.Delete(Perc2 & "opzioni.dat")
+                                  SetItem("TypeControl", 2, 2)
+                                  Game.LoadOptions()
+                                  Assert.Equal(2S, Item("TypeControl", 2))
                               End Sub)
     End Sub
 

@@ -152,6 +152,10 @@ Namespace Direct3D9
             Me.Bitmap = bitmap
         End Sub
 
+        ''' <summary>Lets go of the caller's reference; the bitmap stays with the device that owns it.</summary>
+        Public Sub Dispose()
+        End Sub
+
         Public Shared Function CreateOffscreenPlain(ByVal device As Device, ByVal width As Integer, ByVal height As Integer, _
                                                     ByVal format As Format, ByVal pool As Pool) As Surface
             Return New Surface(New Bitmap(width, height, PixelFormat.Format32bppArgb))
