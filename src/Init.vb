@@ -85,7 +85,7 @@ Public Module Init
         ' Interval of refresh
         Init.settaggio.PresentationInterval = 0
 
-        Init.device = New Direct3D9.Device(Game.direct3D, 0, Direct3D9.DeviceType.Hal, Form1.Handle, _
+        Init.device = New Direct3D9.Device(Game.direct3D, 0, Direct3D9.DeviceType.Hardware, Form1.Handle, _
                                       Direct3D9.CreateFlags.MixedVertexProcessing, _
                                        {Init.settaggio})
         ' The sprite and the loaded resources need the device, so SetDevice must run after the

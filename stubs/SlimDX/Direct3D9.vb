@@ -9,7 +9,6 @@ Imports System.Runtime.InteropServices
 Namespace Direct3D9
 
     Public Enum DeviceType
-        Hal
         Hardware
     End Enum
 
