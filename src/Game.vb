@@ -512,7 +512,7 @@ Public Module Game
 
             ' Toggles the quit prompt. It is cleared again below outside the game screen and while
             ' the start or end overlay is shown.
-            If KeyboardStateNow(53) Then
+            If KeyboardStateNow(Key.Escape) Then
                 IsEsc = IsEsc Xor YT1
             End If
             If Not (TypeScreen = 3) Or (IsStart) Or (IsEnd) Then
@@ -520,16 +520,16 @@ Public Module Game
             End If
             If (IsEsc) Then
                 ' While the prompt is up, this key returns to the menu.
-                If KeyboardStateNow(117) Then
+                If KeyboardStateNow(Key.Return) Then
                     TypeScreen = 1
                     VisualizzaCursore()
                 End If
             End If
-            If KeyboardStateNow(65) Then
+            If KeyboardStateNow(Key.F12) Then
                 SaveScreenShot()
             End If
 
-            If KeyboardStateNow(25) Then
+            If KeyboardStateNow(Key.P) Then
                 IsPause = IsPause Xor YT1
             End If
 
@@ -549,10 +549,10 @@ Public Module Game
             If IsStart Or IsEnd Or IsEsc Then
                 IsPause = False
             End If
-            ' Keys 54..57 toggle the suggestion ghost for players 0..3.
-            For N1 As Integer = 54 To 57
+            ' F1..F4 toggle the suggestion ghost for players 0..3.
+            For N1 As Integer = Key.F1 To Key.F4
                 If KeyboardStateNow(N1) Then
-                    IsSuggest(N1 - 54) = IsSuggest(N1 - 54) Xor YT1
+                    IsSuggest(N1 - Key.F1) = IsSuggest(N1 - Key.F1) Xor YT1
                 End If
             Next
 
@@ -711,7 +711,7 @@ Public Module Game
         ' frames (below -5000).
         Counter2 -= 16
         If Counter2 < -2000 Then
-            If KeyboardStateNow(126) Or Counter2 < -5000 Then
+            If KeyboardStateNow(Key.Space) Or Counter2 < -5000 Then
                 TypeScreen = 1
                 VisualizzaCursore()
             End If
@@ -1985,23 +1985,23 @@ PosAV:
 
         ' KeysPlayer(action, player) is rebuilt every frame. Actions 0..3 map to bits 1, 2, 4 and
         ' 8.
-        KeysPlayer(0, 0) = &H4C
-        KeysPlayer(1, 0) = &H76
-        KeysPlayer(2, 0) = &H32
-        KeysPlayer(3, 0) = &H74
-        KeysPlayer(0, 1) = &HA
-        KeysPlayer(1, 1) = &HD
-        KeysPlayer(2, 1) = &H23
-        KeysPlayer(3, 1) = &H4B
-        KeysPlayer(0, 2) = &H13
-        KeysPlayer(1, 2) = &H15
-        KeysPlayer(2, 2) = &H16
-        KeysPlayer(3, 2) = &H17
+        KeysPlayer(0, 0) = Key.LeftArrow
+        KeysPlayer(1, 0) = Key.RightArrow
+        KeysPlayer(2, 0) = Key.DownArrow
+        KeysPlayer(3, 0) = Key.RightControl
+        KeysPlayer(0, 1) = Key.A
+        KeysPlayer(1, 1) = Key.D
+        KeysPlayer(2, 1) = Key.Z
+        KeysPlayer(3, 1) = Key.LeftControl
+        KeysPlayer(0, 2) = Key.J
+        KeysPlayer(1, 2) = Key.L
+        KeysPlayer(2, 2) = Key.M
+        KeysPlayer(3, 2) = Key.N
 
-        KeysPlayer(0, 3) = &H5D
-        KeysPlayer(1, 3) = &H5F
-        KeysPlayer(2, 3) = &H5B
-        KeysPlayer(3, 3) = &H59
+        KeysPlayer(0, 3) = Key.NumberPad4
+        KeysPlayer(1, 3) = Key.NumberPad6
+        KeysPlayer(2, 3) = Key.NumberPad2
+        KeysPlayer(3, 3) = Key.NumberPad0
 
         Try
             Dim X As Int16
@@ -2090,7 +2090,7 @@ PosAV:
     Public Sub MovePiecePlayers()
         Dim YT1 As Boolean = True
         ' Toggles sound and shows the notice for 60 frames.
-        If KeyboardStateNow(58) Then
+        If KeyboardStateNow(Key.F5) Then
             Counter4 = 60
             IsSound = IsSound Xor YT1
             If Not (IsSound) Then
@@ -2101,7 +2101,7 @@ PosAV:
 
         If IsStart Then
             ' The start overlay stays up until this key is pressed.
-            If KeyboardStateNow(126) Then
+            If KeyboardStateNow(Key.Space) Then
                 IsStart = False
             End If
         Else
@@ -2130,7 +2130,7 @@ PosAV:
                 Next
 
                 If Counter3 = 0 Then
-                    If KeyboardStateNow(126) Then
+                    If KeyboardStateNow(Key.Space) Then
                         If TypeGame > 0 Then
                             TypeScreen = 1
                             VisualizzaCursore()
@@ -2878,11 +2878,11 @@ CLN:
         Dim s1 As String
         Dim s2 As String
         Dim sl As Int16
-        ' Caps Lock state, inverted while either of the two keys checked below is held.
+        ' Caps Lock state, inverted while either Shift key is held.
         Dim caps1 As Boolean = My.Computer.Keyboard.CapsLock
 
         '$Region "maiuscole o minuscole secondo il caps lock e i tasti shift"
-        If KeyboardStateOld(78) Or KeyboardStateOld(&H78) Then
+        If KeyboardStateOld(Key.LeftShift) Or KeyboardStateOld(Key.RightShift) Then
             caps1 = caps1 Xor YT1
         End If
 
@@ -2893,70 +2893,50 @@ CLN:
         ' Only keys newly pressed on this frame are typed. No length limit is applied to the name.
         For ju As Int32 = 0 To 255
             If KeyboardStateNow(ju) Then
-                Dim ju2 As Integer = ju - 38
-
-                Select Case ju2
-                    Case 4
+                Select Case ju
+                    Case Key.Backspace
                         If sl > 0 Then
                             m = Left(m, sl - 1)
                         End If
-                        Exit Select
-                    Case 79
+                    Case Key.[Return]
                         NGModify = -1
-                        Exit Select
 
-                    Case 91
-                        Exit Select
+                    Case Key.Tab
 
-                    Case 94
-                        Exit Select
+                    Case Key.UpArrow
 
-                    Case 12
-                        Exit Select
+                    Case Key.DownArrow
 
-                    Case 38
-                        Exit Select
+                    Case Key.LeftArrow
 
-                    Case 80
-                        Exit Select
+                    Case Key.RightArrow
 
-                    Case 45
+                    Case Key.Minus
                         m = m & "'"
-                        Exit Select
 
-                    Case 73
+                    Case Key.Period
                         m = m & "."
-                        Exit Select
 
-                    Case 86
+                    Case Key.Slash
                         m = m & "-"
-                        Exit Select
 
-                    Case 0
+                    Case Key.Apostrophe
                         m = m & "à"
-                        Exit Select
 
-                    Case 36
+                    Case Key.LeftBracket
                         m = m & "è"
-                        Exit Select
 
-                    Case 14
+                    Case Key.Equals
                         m = m & "ì"
-                        Exit Select
 
-                    Case 85
+                    Case Key.Semicolon
                         m = m & "ò"
-                        Exit Select
 
-                    Case 5
+                    Case Key.Backslash
                         m = m & "ù"
 
-                        Exit Select
-
-                    Case 88
+                    Case Key.Space
                         m = m & " "
-
-                        Exit Select
 
                     Case Else
                         s1 = CType(ju, Key).ToString
@@ -2981,7 +2961,6 @@ CLN:
                         If (s1.Length = 10) And (Left(s1, 9) = "NumberPad") Then
                             m = m & s1.Substring(9)
                         End If
-                        Exit Select
 
                 End Select
 
