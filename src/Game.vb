@@ -59,7 +59,7 @@ Public Module Game
     Private SpriteGioc As Texture
     Private SpriteC As Texture
     Private SpriteCursor As Texture
-    Private ff As Surface
+    Private SurfaceSfondo As Surface
     Private backB As Surface
 
     Private IsSound As Boolean
@@ -474,8 +474,8 @@ Public Module Game
 
             ' On a lost device the game pauses and pumps messages until the device can be reset.
             ' It then builds a new device and reacquires input, retrying until creation succeeds.
-            Dim Resultzz As Result = device.Present()
-            If Resultzz = SlimDX.Direct3D9.ResultCode.DeviceLost Then
+            Dim presentResult As Result = device.Present()
+            If presentResult = SlimDX.Direct3D9.ResultCode.DeviceLost Then
                 IsPause = True
                 Dim coopResult As Result
                 Do
@@ -576,7 +576,7 @@ Public Module Game
 
         Try
             ' Errors are swallowed, so a failed copy only skips the background for that frame.
-            device.StretchRectangle(ff, New Rectangle(0, 0, 1024, 768), backB, New Rectangle(0, 0, 1024, 768), TextureFilter.None)
+            device.StretchRectangle(SurfaceSfondo, New Rectangle(0, 0, 1024, 768), backB, New Rectangle(0, 0, 1024, 768), TextureFilter.None)
         Catch
 
         End Try
@@ -639,10 +639,10 @@ Public Module Game
         ' both.
         Dim _memorystream As New MemoryStream()
         Dim _binaryformatter As New BinaryFormatter()
-        Using Players As New FileStream(Perc2 & "opzioni.dat", FileMode.Create)
+        Using fstream As New FileStream(Perc2 & "opzioni.dat", FileMode.Create)
             Try
 
-                Players.Seek(0, SeekOrigin.Begin)
+                fstream.Seek(0, SeekOrigin.Begin)
                 _binaryformatter.Serialize(_memorystream, NamesPlayer)
                 _binaryformatter.Serialize(_memorystream, TypeControl)
                 _binaryformatter.Serialize(_memorystream, CPULevel)
@@ -652,14 +652,14 @@ Public Module Game
                 _binaryformatter.Serialize(_memorystream, SelTime)
                 _binaryformatter.Serialize(_memorystream, SelSet)
 
-                _memorystream.WriteTo(Players)
+                _memorystream.WriteTo(fstream)
             Catch ex As Exception
                 Debug.WriteLine("-")
 
                 Debug.WriteLine(ex.Message)
                 Debug.WriteLine(ex.StackTrace)
             Finally
-                Players.Close()
+                fstream.Close()
                 _binaryformatter = Nothing
                 _memorystream.Close()
             End Try
@@ -789,7 +789,7 @@ Public Module Game
     '$------------------------------SCHERMATA OPZIONI-----------------------------------------------------------------
 
     Public Sub DrawOptions()
-        Dim operatore As Color
+        Dim ctesto As Color
         Dim clore As Color
         Dim cnormal As Color = Color.FromArgb(255, 255, 255, 255)
         Dim cleggero As Color = Color.FromArgb(70, 255, 255, 255)
@@ -820,8 +820,8 @@ Public Module Game
             If NGModify = N1 Then
                 stringa = stringa & "_"
             End If
-            operatore = If(NGOn = N1, Color.Red, Color.White)
-            DrawString(stringa, 26, y1 + 12, 5, operatore)
+            ctesto = If(NGOn = N1, Color.Red, Color.White)
+            DrawString(stringa, 26, y1 + 12, 5, ctesto)
             'joystick------
             Dim j1 As Int16 = TypeControl(N1)
             clore = If((j1 = 0), cnormal, cleggero)
@@ -860,9 +860,9 @@ Public Module Game
                             DrawMaschera(420 + N2 * 150, y1 + 20, 135, 42, Color.FromArgb(255, 250, 250, 0))
 
                         End If
-                        operatore = If(NROn = N2, Color.Red, Color.Blue)
+                        ctesto = If(NROn = N2, Color.Red, Color.Blue)
 
-                        DrawString(String3(N2), CShort(420 + 20 + N2 * 150), CShort(y1 + 4 + 20), 3, operatore)
+                        DrawString(String3(N2), CShort(420 + 20 + N2 * 150), CShort(y1 + 4 + 20), 3, ctesto)
                     Next
                 Case 1
                     For N2 As Integer = 0 To 3
@@ -870,9 +870,9 @@ Public Module Game
                             DrawMaschera(420 + N2 * 150, y1 + 20, 135, 42, Color.FromArgb(255, 250, 250, 0))
 
                         End If
-                        operatore = If(NTOn = N2, Color.Red, Color.Blue)
+                        ctesto = If(NTOn = N2, Color.Red, Color.Blue)
 
-                        DrawString(String4(N2), CShort(420 + 20 + N2 * 150), CShort(y1 + 4 + 20), 3, operatore)
+                        DrawString(String4(N2), CShort(420 + 20 + N2 * 150), CShort(y1 + 4 + 20), 3, ctesto)
                     Next
                 Case 2
                     For N2 As Integer = 0 To 3
@@ -1574,7 +1574,7 @@ LLAGGIUNGI:
         Dim XR1 As Int32
         Dim YR1 As Int32
         Dim IsAdjP As Boolean
-        Dim IsAdiR As Boolean
+        Dim IsAdjR As Boolean
 
         Dim ValP As Int16
         Dim RndP As Int16
@@ -1732,9 +1732,9 @@ LLAGGIUNGI:
                                                             End If
                                                         End If
 
-                                                        IsAdiR = IsOkTbPezz(N6 + 1, N5)
+                                                        IsAdjR = IsOkTbPezz(N6 + 1, N5)
 
-                                                        If IsAdiR Then
+                                                        If IsAdjR Then
                                                             If TbPezz(N6 + 1, N5) = 9999 Then
                                                                 If TabPiecesP(R1 + 1, C1) < 9999 Then
                                                                     TabPiecesP(R1 + 1, C1) = 9999
@@ -3009,8 +3009,8 @@ CLN:
         Dim Y2 As Byte
         Dim RO1 As Boolean = False
         Dim XEend As Int32
-        Dim Lrg2 As Int32
-        Dim Lrg1 As Int32
+        Dim Xt As Int32
+        Dim Yt As Int32
         Y2 = J
 
         If C < 0 Then C = 0
@@ -3025,14 +3025,14 @@ CLN:
 
         End If
         Try
-            Lrg1 = Int((Col2) / 32) * ChrH(Y2)
-            Lrg2 = ChrW(Y2) * ((C) And 31)
+            Yt = Int((Col2) / 32) * ChrH(Y2)
+            Xt = ChrW(Y2) * ((C) And 31)
             XEend = LrgC(C, Y2)
             If RO1 Then
-                PutText(SpriteText(Y2), XX + 2, YY + 2, Lrg2, Lrg1, Lrg2 + XEend, Lrg1 + ChrH(Y2), Color.Black)
+                PutText(SpriteText(Y2), XX + 2, YY + 2, Xt, Yt, Xt + XEend, Yt + ChrH(Y2), Color.Black)
             End If
 
-            PutText(SpriteText(Y2), XX, YY, Lrg2, Lrg1, Lrg2 + XEend, Lrg1 + ChrH(Y2), col)
+            PutText(SpriteText(Y2), XX, YY, Xt, Yt, Xt + XEend, Yt + ChrH(Y2), col)
         Catch
 
         End Try
@@ -3126,9 +3126,9 @@ CLN:
         SpriteC = CType(creaTexture(Perc1 & "c.png", 250, 60, Color.FromArgb(255, 255, 255, 255).ToArgb), Texture)
         SpriteCursor = CType(creaTexture(Perc1 & "cursore.png", 32, 42, Color.FromArgb(255, 0, 0, 0).ToArgb), Texture)
         '---------------------------------------
-        ff = Surface.CreateOffscreenPlain(device, 1024, 768, Format.X8R8G8B8, Pool.Default)
-        Dim r1 As Result = Surface.FromFile(ff, Perc1 & "water.png", Filter.None, Color.FromArgb(0, 0, 0, 0).ToArgb)
-        ' DrawSfondo copies ff onto this back buffer every frame.
+        SurfaceSfondo = Surface.CreateOffscreenPlain(device, 1024, 768, Format.X8R8G8B8, Pool.Default)
+        Dim r1 As Result = Surface.FromFile(SurfaceSfondo, Perc1 & "water.png", Filter.None, Color.FromArgb(0, 0, 0, 0).ToArgb)
+        ' DrawSfondo copies SurfaceSfondo onto this back buffer every frame.
         backB = device.GetBackBuffer(0, 0)
 
     End Sub
