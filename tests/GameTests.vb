@@ -143,7 +143,7 @@ Public Class GameTests
         Assert.True(Field("IsEnd"))
 
         SetField("Counter3", 0)
-        Init.KeyboardStateNow(126) = True
+        Init.KeyboardStateNow(SlimDX.DirectInput.Key.Space) = True
         Frame()
         Assert.Equal(2S, Field("NRound"))
         Assert.False(Item("IsLevelComplete", 0))
@@ -162,7 +162,7 @@ Public Class GameTests
         SetField("IsStart", False)
         SetField("IsEnd", True)
         Frame()
-        Init.KeyboardStateNow(126) = False
+        Init.KeyboardStateNow(SlimDX.DirectInput.Key.Space) = False
         Assert.Equal(1S, Field("TypeScreen"))
     End Sub
 

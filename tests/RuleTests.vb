@@ -21,17 +21,17 @@ Public Class RuleTests
     <Fact>
     Public Sub NamesTakeShiftedLettersAndDigitsAndBackspaceStopsAtEmpty()
         Dim name As String = ""
-        Init.KeyboardStateNow(42) = True
+        Init.KeyboardStateNow(SlimDX.DirectInput.Key.Backspace) = True
         Game.KeyToString(name)
-        Init.KeyboardStateNow(42) = False
+        Init.KeyboardStateNow(SlimDX.DirectInput.Key.Backspace) = False
         Assert.Equal("", name)
-        Init.KeyboardStateOld(120) = True
-        Init.KeyboardStateNow(16) = True
-        Init.KeyboardStateNow(5) = True
+        Init.KeyboardStateOld(SlimDX.DirectInput.Key.RightShift) = True
+        Init.KeyboardStateNow(SlimDX.DirectInput.Key.G) = True
+        Init.KeyboardStateNow(SlimDX.DirectInput.Key.D5) = True
         Game.KeyToString(name)
-        Init.KeyboardStateOld(120) = False
-        Init.KeyboardStateNow(16) = False
-        Init.KeyboardStateNow(5) = False
+        Init.KeyboardStateOld(SlimDX.DirectInput.Key.RightShift) = False
+        Init.KeyboardStateNow(SlimDX.DirectInput.Key.G) = False
+        Init.KeyboardStateNow(SlimDX.DirectInput.Key.D5) = False
         Assert.Equal("5G", name)
     End Sub
 
