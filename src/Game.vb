@@ -69,8 +69,8 @@ Public Module Game
     Public messg As String
 
 
-    Public dinput As Object = New SlimDX.DirectInput.DirectInput()
-    Public cooperativeLevel As Object = CType(Nothing, CooperativeLevel)
+    Public dinput As New SlimDX.DirectInput.DirectInput()
+    Public cooperativeLevel As CooperativeLevel
     Public direct3D As New SlimDX.Direct3D9.Direct3D()
 
     '$Region "Punteggio per le linee multiple"
@@ -177,7 +177,7 @@ Public Module Game
 
         SetVariables()
 
-        Counter2 = 768
+        Counter2 = ScreenHeight
 
         TypeScreen = 0
 
@@ -413,7 +413,7 @@ Public Module Game
                     CFPS = Environment.TickCount
                     ' Display the FPS number, then reset
                     ' it to count next time
-                    FrameCount = CInt(CounterFPS * 1.0)
+                    FrameCount = CounterFPS
                     CounterFPS = 0
                 End If
 
@@ -576,7 +576,7 @@ Public Module Game
 
         Try
             ' Errors are swallowed, so a failed copy only skips the background for that frame.
-            device.StretchRectangle(SurfaceSfondo, New Rectangle(0, 0, 1024, 768), backB, New Rectangle(0, 0, 1024, 768), TextureFilter.None)
+            device.StretchRectangle(SurfaceSfondo, New Rectangle(0, 0, ScreenWidth, ScreenHeight), backB, New Rectangle(0, 0, ScreenWidth, ScreenHeight), TextureFilter.None)
         Catch
 
         End Try
@@ -880,8 +880,8 @@ Public Module Game
                             DrawMaschera(420 + N2 * 150, y1 + 20, 135, 42, Color.FromArgb(255, 250, 250, 0))
                         End If
 
-                        Dim c11 As Color = If(NLOn = N2, Color.Red, Color.Blue)
-                        DrawString(String5(N2), CShort(420 + 20 + N2 * 150), CShort(y1 + 10 + 20), 2, c11)
+                        ctesto = If(NLOn = N2, Color.Red, Color.Blue)
+                        DrawString(String5(N2), CShort(420 + 20 + N2 * 150), CShort(y1 + 10 + 20), 2, ctesto)
 
                     Next
 
@@ -1172,8 +1172,8 @@ Public Module Game
                 NLinee = LMancPlayer(N1)
             End If
             DrawString(stringa, XG + 20, 120, 2, Color.White)
-            lx = LenString(CStr(CInt(NLinee)), 2)
-            DrawString(CStr(CInt(NLinee)), XG + 236 - lx, 120, 2, Color.White)
+            lx = LenString(CStr(NLinee), 2)
+            DrawString(CStr(NLinee), XG + 236 - lx, 120, 2, Color.White)
 
             ' The +2 and +230 offsets line the piece up with the field, where grid column c is
             ' drawn at XG + 18c - 70 and row r at 230 + 18r.
@@ -1700,7 +1700,7 @@ LLAGGIUNGI:
                                                             Else
                                                                 PtPez -= 15
                                                                 If TabPiecesH(R1, C1 + 2) = 9999 Then
-                                                                    PtPez = PtPez - (20)
+                                                                    PtPez -= 20
                                                                 End If
                                                             End If
 
@@ -2012,7 +2012,6 @@ PosAV:
             Dim DY1 As Int32
             Dim DZ1 As Int16
             Dim CptNow As Byte
-            Dim KN As Byte
 
             Dim C1 As Boolean()
             '-------preleva i tasti in ordine per tutti i giocatori
@@ -2074,12 +2073,11 @@ PosAV:
                     Y = 0
                 End If
 
-                KN = CptNow
                 ' KNowPlayer gets the bits pressed on this frame and KOldPlayer all bits held. The
                 ' bits are 1 left, 2 right, 4 down, 8 rotate, 16 pause and 32 suggestion.
-                KNowPlayer(N1) = KN Or KOldPlayer(N1)
+                KNowPlayer(N1) = CptNow Or KOldPlayer(N1)
                 KNowPlayer(N1) = KNowPlayer(N1) Xor KOldPlayer(N1)
-                KOldPlayer(N1) = KN
+                KOldPlayer(N1) = CptNow
             Next
 
         Catch
@@ -2618,7 +2616,7 @@ NChkGmP:
     End Sub
 
     '$Region "CONTROLLO DI FINE LINEA"
-    Public Sub CheckLines(ByVal g As Object)
+    Public Sub CheckLines(ByVal g As Int32)
         Dim LnCnsPlayer1 As Int16
         Dim C1 As Int32
         Dim strP() As String = New String() {"", "Singola ", "Doppia ", "Tripla ", "Tetrix ", "Cinque ", "", "", "", ""}
@@ -2822,8 +2820,6 @@ CLN:
         Dim k1 As Boolean()
         k1 = New Boolean(255) {}
 
-        Dim k12 As Int32 = 0
-
         Dim key As KeyboardState = Tastiera.GetCurrentState()
 
         For k11 As Integer = 0 To 254
@@ -2834,7 +2830,6 @@ CLN:
                 k1(k11) = False
 
             End If
-            k12 += 1
 
         Next
         For k2 As Integer = 0 To 254
@@ -2851,7 +2846,7 @@ CLN:
     Public Sub SetMouse2()
 
         Dim k As Boolean
-        Dim mS1 As Object = Nothing
+        Dim mS1 As MouseState = Nothing
 
         Try
 
@@ -2993,10 +2988,6 @@ CLN:
             y1 = (Asc(Mid(m, y3, 1)) - 32)
             If y1 < 0 Then y1 = 0
             If y1 > 255 Then y1 = 255
-            Dim yy As Int16 = y1
-            If y1 >= 95 Then yy = y1 - 96
-            Dim Yt As Int16 = Int((yy) / 32.0) * ChrH(size)
-            Dim Xt As Int16 = ChrW(size) * ((y1) And 31)
             LunghezzaVera = LunghezzaVera + LrgC(y1, size)
 
         Next
@@ -3004,14 +2995,12 @@ CLN:
         Return LunghezzaVera
     End Function
 
-    Private Sub DrawC(ByRef XX As Int16, ByRef YY As Int16, ByVal C As Int16, ByVal J As Byte, ByVal col As System.Drawing.Color)
+    Private Sub DrawC(ByRef XX As Int16, ByRef YY As Int16, ByVal C As Int16, ByVal size As Byte, ByVal col As System.Drawing.Color)
         Dim Col2 As Int16
-        Dim Y2 As Byte
         Dim RO1 As Boolean = False
         Dim XEend As Int32
         Dim Xt As Int32
         Dim Yt As Int32
-        Y2 = J
 
         If C < 0 Then C = 0
         If C > 255 Then C = 255
@@ -3025,14 +3014,14 @@ CLN:
 
         End If
         Try
-            Yt = Int((Col2) / 32) * ChrH(Y2)
-            Xt = ChrW(Y2) * ((C) And 31)
-            XEend = LrgC(C, Y2)
+            Yt = Int((Col2) / 32) * ChrH(size)
+            Xt = ChrW(size) * ((C) And 31)
+            XEend = LrgC(C, size)
             If RO1 Then
-                PutText(SpriteText(Y2), XX + 2, YY + 2, Xt, Yt, Xt + XEend, Yt + ChrH(Y2), Color.Black)
+                PutText(SpriteText(size), XX + 2, YY + 2, Xt, Yt, Xt + XEend, Yt + ChrH(size), Color.Black)
             End If
 
-            PutText(SpriteText(Y2), XX, YY, Xt, Yt, Xt + XEend, Yt + ChrH(Y2), col)
+            PutText(SpriteText(size), XX, YY, Xt, Yt, Xt + XEend, Yt + ChrH(size), col)
         Catch
 
         End Try
@@ -3126,8 +3115,8 @@ CLN:
         SpriteC = CType(creaTexture(Perc1 & "c.png", 250, 60, Color.FromArgb(255, 255, 255, 255).ToArgb), Texture)
         SpriteCursor = CType(creaTexture(Perc1 & "cursore.png", 32, 42, Color.FromArgb(255, 0, 0, 0).ToArgb), Texture)
         '---------------------------------------
-        SurfaceSfondo = Surface.CreateOffscreenPlain(device, 1024, 768, Format.X8R8G8B8, Pool.Default)
-        Dim r1 As Result = Surface.FromFile(SurfaceSfondo, Perc1 & "water.png", Filter.None, Color.FromArgb(0, 0, 0, 0).ToArgb)
+        SurfaceSfondo = Surface.CreateOffscreenPlain(device, ScreenWidth, ScreenHeight, Format.X8R8G8B8, Pool.Default)
+        Surface.FromFile(SurfaceSfondo, Perc1 & "water.png", Filter.None, Color.FromArgb(0, 0, 0, 0).ToArgb)
         ' DrawSfondo copies SurfaceSfondo onto this back buffer every frame.
         backB = device.GetBackBuffer(0, 0)
 

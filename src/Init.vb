@@ -115,7 +115,7 @@ Public Module Init
         Dim contat As Short = 0
         For Each infod As DeviceInstance In Game.dinput.GetDevices(DeviceClass.GameControl, DeviceEnumerationFlags.AttachedOnly)
             Init.Joysticks(contat) = New Joystick(Game.dinput, infod.InstanceGuid)
-            Init.Joysticks(contat).SetCooperativeLevel(Form1.Handle, Game.cooperativeLevel.Exclusive Or Game.cooperativeLevel.Foreground)
+            Init.Joysticks(contat).SetCooperativeLevel(Form1.Handle, CooperativeLevel.Exclusive Or CooperativeLevel.Foreground)
             ' Set range on all axes thanks to the SetRange
             For Each d As DeviceObjectInstance In Init.Joysticks(contat).GetObjects
                 ' Bits 1 and 2 of the object type mark relative and absolute axes, so only axes
@@ -180,10 +180,9 @@ Public Module Init
                 Exit Sub
             End Try
         End If
-        Dim sd As SlimDX.Result
         Try
             ' Write errors are swallowed.
-            sd = SlimDX.Direct3D9.Surface.ToFile(bs, cls, SlimDX.Direct3D9.ImageFileFormat.Png)
+            SlimDX.Direct3D9.Surface.ToFile(bs, cls, SlimDX.Direct3D9.ImageFileFormat.Png)
         Catch
         End Try
         bs.Dispose()
